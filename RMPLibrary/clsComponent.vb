@@ -71,7 +71,7 @@ Public Class clsComponent
 
     Public Sub ShutDown()
         ShuttingDown = True
-        AutoRefresh.Stop()
+        DisableAutoRefresh()
         For Each Window In Windows
             Window.Close()
         Next
