@@ -2,7 +2,7 @@ Imports System.Globalization
 Imports System.IO
 Imports System.Windows.Forms
 
-' The RMP component: reminders from Reminders.txt ("yyyy-MM-dd HH:mm text" a line) and the main window.
+' The RMP component: reminders from Reminders.txt and the main window.
 Public Class clsComponent
     Public Event SaveSettings()
     Public Event ShutDownRMP()

@@ -18,10 +18,6 @@ Public Class frmStartup
         SettingsFile = Path.Combine(SettingsFolder, "Rmp.ini")
 
         RunningAsExe = True
-        Try
-            cFile.MkMissingDir(DataPath)
-        Catch ex As Exception
-        End Try
 
         Try
             cLog.OverrideLogFilename(Path.Combine(SettingsFolder, "log.txt"))
@@ -34,6 +30,10 @@ Public Class frmStartup
         cLog.LogEvent("RMP3 startup")
         Try
             DataPath = cSettings.sGet("Datapath", SettingsFolder)
+            Try
+                cFile.MkMissingDir(DataPath)
+            Catch ex As Exception
+            End Try
             RMP = New clsComponent
             RMP.Startup(DataPath, True, SettingsFile)
             Updater = New frmUpdater(False)

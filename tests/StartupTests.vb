@@ -28,6 +28,8 @@ Public Class StartupTests
         Start("NoAutoCheck=True")
         Assert.Equal({"2000-01-01 09:00 Due"}, Lines("Reminders"))
         Assert.Equal(3, Lines("RMP").Length)
+        Start("NoAutoCheck=True" & vbLf & "Datapath=" & DataFolder & "/New")
+        Assert.True(Directory.Exists(DataFolder & "/New"))
     End Sub
 
     <Fact>
