@@ -84,8 +84,7 @@ Public Class frmStartup
     Private Sub TimerUpdate_Tick(sender As Object, e As EventArgs) Handles TimerUpdate.Tick
         TimerUpdate.Enabled = False
         If Updater.NoAutoCheck Then Exit Sub
-        If Not Updater.DoCheckNow() Then
-        Else
+        If Updater.DoCheckNow() Then
             CheckForUpdate(True, False)
         End If
     End Sub
